@@ -339,7 +339,11 @@ Partial Public Class LORBETIAHandler
         Select Case e.Column.ColumnName.ToLower()
             Case "interpreted_qualifiers"
                 'SECTION: TestResultsQC_v1     TABLEFIELD: interpreted_qualifiers
+                ERR30(e)
                 ERR31(e)
+            Case "reportable_result"
+                'SECTION: TestResultsQC_v1     TABLEFIELD: reportable_result
+                ERR02(e)
             Case "validator_qualifiers"
                 'SECTION: TestResultsQC_v1     TABLEFIELD: validator_qualifiers
                 ERR32(e)
