@@ -50,3 +50,25 @@ Friend Module Host
         Return handler.Err.Entries.Where(Function(x) x.Row Is row AndAlso If(x.Column?.ColumnName, "") = If(column, "")).Select(Function(x) x.Code).ToArray()
     End Function
 End Module
+
+''' <summary>A DataSet of the host's target tables, as the host maps EDD rows into them.</summary>
+Friend Module Target
+    Public Function NewTarget() As DataSet
+        Dim target As New DataSet()
+        Dim sample = target.Tables.Add("dt_sample")
+        sample.Columns.Add("sample_id", GetType(Integer))
+        sample.Columns.Add("sys_sample_code")
+        sample.Rows.Add(10, "MW1_S1")
+        Dim test = target.Tables.Add("dt_test")
+        test.Columns.Add("test_id", GetType(Integer))
+        test.Columns.Add("sample_id", GetType(Integer))
+        test.Columns.Add("analytic_method")
+        test.Columns.Add("analysis_date", GetType(DateTime))
+        For Each column In {"fraction", "test_type", "column_number"}
+            test.Columns.Add(column)
+        Next
+        test.Rows.Add(7, 10, "FIELD PARAMS", #2024-01-02 10:30#, "N", "INITIAL", "NA")
+        test.Rows.Add(8, 10, "8260B", #2024-01-03#, "T", "INITIAL", "NA")
+        Return target
+    End Function
+End Module
