@@ -2,7 +2,7 @@ Imports System.Runtime.CompilerServices
 Imports EarthSoft.Common.Data
 
 ''' <summary>Joins the handler as the host does: format definition, package, Err, AddDataHandlers.</summary>
-Friend Module Host
+Friend Module Plugin
     Public Function NewPackage(database As Boolean) As EddPackage
         Dim pkg As New EddPackage()
         Dim company = pkg.Tables.Add("rt_company")
