@@ -140,6 +140,8 @@ Public Class CheckTests
                                    End Sub)
             Dim row = Load(s.Efd.Tables("Files_v1"), "external_url=" & url & "ok")
             Assert.Empty(s.Handler.Err.Entries)
+            row("external_url") = "proxy." & url & "ok"
+            Assert.Empty(s.Handler.Err.Entries)
             For Each bad In {url & "missing", "not a url"}
                 row("external_url") = bad
                 Assert.Equal(Code(18), s.Handler.Codes(row, "external_url"))
@@ -158,5 +160,54 @@ Public Class CheckTests
         Assert.Equal({EddErrors.ERR_23_FK_NOT_FOUND}, s.Handler.Codes(missing))
         missing("lab_anl_method_name") = "8260"
         Assert.Empty(s.Handler.Codes(missing))
+    End Sub
+
+    <Fact>
+    Public Sub LabSampleRules()
+        Dim s = Start()
+        Dim lab = s.Efd.Tables("LabSample_v1")
+        Dim untyped = Load(lab, "sample_source=LAB", "sample_date=2024-01-02", "sys_sample_code=S1", "matrix_code=WQ", "sample_type_code=ZZ", "start_depth=2", "depth_unit=ft")
+        Assert.Equal("2", untyped("end_depth").ToString())
+        Dim comment = Load(lab, "sample_source=#LAB", "sample_date=x", "sys_sample_code=#")
+        Assert.Empty(s.Handler.Err.Entries)
+        Load(s.Efd.Tables("TestResultsQC_v1"), "sys_sample_code=S1")
+        comment("sample_date") = "y"
+        untyped("end_depth") = "1"
+        Assert.Equal(Code(26), s.Handler.Codes(untyped, "end_depth"))
+        Assert.Empty(s.Handler.Codes(comment))
+    End Sub
+
+    <Fact>
+    Public Sub QcResultRules()
+        Dim s = Start()
+        Load(s.Efd.Tables("LabSample_v1"), "sample_source=LAB", "sample_date=2024-01-02 10:00", "sys_sample_code=S1", "matrix_code=WQ")
+        Dim row = Load(s.Efd.Tables("TestResultsQC_v1"), "sys_sample_code=S1", "lab_anl_method_name=8270", "analysis_date=2024-01-02 10:00", "column_number=NA", "analysis_location=FL", "lab_name_code=L",
+                       "qc_level=1", "lab_sample_id=1", "lab_matrix_code=W", "prep_method=None", "reporting_detection_limit=1", "lab_qualifiers=EP", "interpreted_qualifiers=J,X", "reportable_result=Y")
+        Assert.Equal(Code(11), s.Handler.Codes(row, "dilution_factor"))
+        Assert.Equal({CType(21, EddErrors), CType(22, EddErrors)}, s.Handler.Codes(row, "interpreted_qualifiers"))
+        Assert.Equal(3, s.Handler.Err.Entries.Count)
+        row("lab_qualifiers") = "J,U"
+        row("interpreted_qualifiers") = "J,U"
+        row("dilution_factor") = "1"
+        Assert.Empty(s.Handler.Err.Entries)
+    End Sub
+
+    <Fact>
+    Public Sub LocationRules()
+        Dim s = Start()
+        Dim row = Load(s.Efd.Tables("Location_v1"), "sys_loc_code=MW1", "rank=1", "depth_unit=ft")
+        Assert.Equal({EddErrors.ERR_01_REQUIRED_FIELD}, s.Handler.Codes(row, "coord_type_code"))
+        Assert.Equal({EddErrors.ERR_01_REQUIRED_FIELD}, s.Handler.Codes(row, "total_depth"))
+        row("rank") = DBNull.Value
+        row("depth_unit") = DBNull.Value
+        Assert.Empty(s.Handler.Err.Entries)
+    End Sub
+
+    <Fact>
+    Public Sub TestBatchRowWithAWildcardKeepsItsState()
+        Dim s = Start()
+        Dim batch = Load(s.Efd.Tables("TestBatch_v1"), "sys_sample_code=S1", "lab_anl_method_name=8260", "analysis_date=2024-01-02", "total_or_dissolved=T", "column_number=NA", "test_type=INITIAL")
+        batch("test_type") = "#"
+        Assert.Equal({EddErrors.ERR_23_FK_NOT_FOUND}, s.Handler.Codes(batch))
     End Sub
 End Class
