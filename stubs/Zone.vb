@@ -6,9 +6,7 @@ Namespace System.Security
         NoZone = -1
         MyComputer = 0
         Intranet = 1
-        Trusted = 2
         Internet = 3
-        Untrusted = 4
     End Enum
 
 End Namespace
