@@ -55,8 +55,8 @@ Public Class MappingTests
         file("file_date") = "2024-01-02 14:35:59"
         Assert.Equal("Y29udGVudA==", CStr(s.Handler.GetFileContent(file, t)))
         Assert.Equal(#2024-01-02 14:35#, CDate(s.Handler.GetFileDate(file)))
-        file("external_url") = "http://example.org/a"
-        Assert.Equal(Convert.ToBase64String(Text.Encoding.Default.GetBytes("http://example.org/a")), CStr(s.Handler.GetFileContent(file, t)))
+        file("external_url") = "http://localhost/a"
+        Assert.Equal(Convert.ToBase64String(Text.Encoding.Default.GetBytes("http://localhost/a")), CStr(s.Handler.GetFileContent(file, t)))
         Assert.Equal(".uri", CStr(t("file_type")))
 
         Dim result = s.Efd.Tables("TestResultsQC_v1").NewRow()
