@@ -15,6 +15,7 @@ Module Program
         package.ReadXml(If(Environment.GetEnvironmentVariable("EDP_REFERENCE"), Path.Combine(AppContext.BaseDirectory, "reference.xml")))
         package.Tables("rt_sample_type").PrimaryKey = {package.Tables("rt_sample_type").Columns("sample_type_code")}
         Dim connection = Environment.GetEnvironmentVariable("EDP_CONNECTION")
+        If args(0) = "presample" AndAlso String.IsNullOrEmpty(connection) Then Console.Error.WriteLine("presample needs EDP_CONNECTION (an Npgsql connection string)") : Return 2
         If Not String.IsNullOrEmpty(connection) Then
             package.Connection = New SqlConnection(connection, CInt(If(Environment.GetEnvironmentVariable("EDP_FACILITY"), "1")))
         End If
