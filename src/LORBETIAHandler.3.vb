@@ -265,7 +265,7 @@ Partial Public Class LORBETIAHandler
         MyBase.RemoveError(e.Row, e.Row.Table.Columns("sample_name"), CType(25, EddErrors))
 
         If (row("sample_source").ToString.ToLower.Equals("field")) Then
-            Dim sys_sample_code As String = row("sys_sample_code")
+            Dim sys_sample_code As String = row("sys_sample_code").ToString
             Dim sFilter As String = String.Format("sys_sample_code = '{0}'", sys_sample_code.Replace("'", "''"))
             Dim aRows As DataRow() = TestResultsQC.Select(sFilter)
             If (aRows IsNot Nothing AndAlso aRows.Count > 0) Then
@@ -322,11 +322,11 @@ Partial Public Class LORBETIAHandler
 
         Dim row As DataRow = e.Row
 
-        Dim sys_sample_code As String = row("sys_sample_code")
+        Dim sys_sample_code As String = row("sys_sample_code").ToString
         Dim sample_date As DateTime
-        Dim sample_source As String = row("sample_source")
+        Dim sample_source As String = row("sample_source").ToString
 
-        DateTime.TryParse(CStr(row("sample_date")), sample_date)
+        DateTime.TryParse(row("sample_date").ToString, sample_date)
 
         Dim year As String = sample_date.Year.ToString("0000")
         Dim month As String = sample_date.Month.ToString("00")

@@ -30,6 +30,13 @@ Public Class CheckTests
         Load(s.Efd.Tables("TestResultsQC_v1"), "sys_sample_code=LCS1")
         lab("sample_type_code") = "N"
         Assert.Empty(s.Handler.Err.Entries.Where(Function(x) x.Row Is field OrElse x.Row Is lab))
+
+        ' Empty sample fields don't stop the load: the rows still get the handler's results.
+        Dim undated = Load(s.Efd.Tables("LabSample_v1"), "sample_source=Field", "sample_name=L1")
+        Dim unsourced = Load(s.Efd.Tables("LabSample_v1"), "sample_date=2024-01-02", "sys_sample_code=MW1_X")
+        Assert.Equal(Code(28), s.Handler.Codes(undated, "sys_sample_code"))
+        Assert.Empty(s.Handler.Codes(undated, "sample_name"))
+        Assert.Empty(s.Handler.Codes(unsourced, "sys_sample_code"))
     End Sub
 
     <Fact>
