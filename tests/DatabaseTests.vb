@@ -43,6 +43,20 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
+    Public Sub AnEddInTheFormatsOrderFindsTheLocationsItHolds()
+        Dim written As New EddFormatDefinition(IO.Path.Combine(AppContext.BaseDirectory, "LORBETIA.xsd"))
+        For Each section In {"Location_v1", "LabSample_v1", "FieldSample_v1", "Well_v1", "Well_v1"}
+            written.Tables(section).Rows.Add()("sys_loc_code") = "NEW1"
+        Next
+        written.Tables("Well_v1").Rows(1)("sys_loc_code") = "GONE"
+        Dim file = IO.Path.ChangeExtension(IO.Path.GetTempFileName(), ".xml")
+        written.WriteXml(file)
+        Dim s = Start(database:=True)
+        s.Handler.Open(file, s.Efd)
+        Assert.Equal({"Well_v1 GONE"}, s.Handler.Err.Entries.Where(Function(x) x.Code = EddErrors.ERR_16_FK_NOT_FOUND).Select(Function(x) $"{x.Row.Table.TableName} {x.Row("sys_loc_code")}"))
+    End Sub
+
+    <Fact>
     Public Sub FieldResultTestTakesItsMethodFromTheConfiguration()
         Dim s = Start(database:=True)
         Dim target = NewTarget()
