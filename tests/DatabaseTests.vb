@@ -45,10 +45,10 @@ Public Class DatabaseTests
     <Fact>
     Public Sub AnEddInTheFormatsOrderFindsTheLocationsItHolds()
         Dim written As New EddFormatDefinition(IO.Path.Combine(AppContext.BaseDirectory, "LORBETIA.xsd"))
-        For Each section In {"Location_v1", "LabSample_v1", "FieldSample_v1", "Well_v1", "Well_v1"}
+        For Each section In {"Location_v1", "LabSample_v1", "FieldSample_v1", "Well_v1"}
             written.Tables(section).Rows.Add()("sys_loc_code") = "NEW1"
         Next
-        written.Tables("Well_v1").Rows(1)("sys_loc_code") = "GONE"
+        written.Tables("Well_v1").Rows.Add()("sys_loc_code") = "GONE"
         Dim file = IO.Path.ChangeExtension(IO.Path.GetTempFileName(), ".xml")
         written.WriteXml(file)
         Dim s = Start(database:=True)
