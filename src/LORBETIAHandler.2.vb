@@ -202,7 +202,7 @@ Partial Public Class LORBETIAHandler
         If e.Row.RowState = DataRowState.Detached Then Return
 
         ' generate test criteria
-        Dim testCriteria As String = String.Format(TEST_CRITERIA, e.Row.ItemArray)
+        Dim testCriteria As String = String.Format(TEST_CRITERIA, Array.ConvertAll(e.Row.ItemArray, Function(v) v.ToString.Replace("'", "''")))
 
         ' if batch_name has wild card characters, return
         If Not testCriteria.IndexOf("#") < 0 Then Return
@@ -425,7 +425,8 @@ Partial Public Class LORBETIAHandler
                 RemoveError(e.Row, row.Table.Columns(date_field), EddErrors.ERR_09_VALIDATE_DATE)
             End If
         Catch ex As Exception
-
+            ' A date that can't be read is not earlier than the sample's, as with an empty one.
+            RemoveError(e.Row, row.Table.Columns(date_field), EddErrors.ERR_09_VALIDATE_DATE)
         End Try
         row = Nothing
 

@@ -104,12 +104,10 @@ Partial Public Class LORBETIAHandler
     Friend Sub ERR28(ByVal e As System.Data.DataColumnChangeEventArgs)
 
         Dim row As DataRow = e.Row
-        If (row("sample_source").ToString.Equals("LAB")) Then
-            If (Not (row("matrix_code").ToString.EndsWith("Q"))) Then
-                MyBase.AddError(e.Row, row.Table.Columns("matrix_code"), CType(19, EddErrors))
-            Else
-                MyBase.RemoveError(e.Row, row.Table.Columns("matrix_code"), CType(19, EddErrors))
-            End If
+        If (row("sample_source").ToString.Equals("LAB") AndAlso Not (row("matrix_code").ToString.EndsWith("Q"))) Then
+            MyBase.AddError(e.Row, row.Table.Columns("matrix_code"), CType(19, EddErrors))
+        Else
+            MyBase.RemoveError(e.Row, row.Table.Columns("matrix_code"), CType(19, EddErrors))
         End If
         row = Nothing
 

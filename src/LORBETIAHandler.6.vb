@@ -189,8 +189,8 @@ Partial Public Class LORBETIAHandler
         ElseIf targetRow.Table.Columns.Contains("sys_sample_code") Then
             targetRow("sys_sample_code") = eddRow("geo_sample_code")
         End If
-        ' A null liquid_limit cannot be converted by CStr.
-        Return CStr(eddRow("liquid_limit"))
+        ' A null liquid_limit returns an empty string.
+        Return eddRow("liquid_limit").ToString
     End Function
 
     Public Function Populate_dt_coordinate(ByVal eddRow As System.Data.DataRow) As Boolean
@@ -404,14 +404,18 @@ Partial Public Class LORBETIAHandler
         Return s
     End Function
     Public Function Populate_lnapl_analyte_detail(eddRow As DataRow, targetRow As DataRow) As String
-        ' Columns are positional: cas_rn, three nulls, then "R". A row is added on every call,
-        ' with no check for an existing cas_rn.
-        targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows.Add(eddRow("lnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R")
+        ' Columns are positional: cas_rn, three nulls, then "R". The row is added only when no row
+        ' has that cas_rn yet.
+        If targetRow.Table.DataSet.Tables("rt_analyte_detail").Select(String.Format("cas_rn='{0}'", eddRow("lnapl_cas_rn").ToString.Replace("'", "''"))).Length = 0 Then
+            targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows.Add(eddRow("lnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R")
+        End If
         Return eddRow("lnapl_cas_rn")
     End Function
     Public Function Populate_dnapl_analyte_detail(eddRow As DataRow, targetRow As DataRow) As String
-        ' Same layout as the LNAPL row: cas_rn, three nulls, then "R", added on every call.
-        targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows.Add(eddRow("dnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R")
+        ' Same layout as the LNAPL row: cas_rn, three nulls, then "R", added once per cas_rn.
+        If targetRow.Table.DataSet.Tables("rt_analyte_detail").Select(String.Format("cas_rn='{0}'", eddRow("dnapl_cas_rn").ToString.Replace("'", "''"))).Length = 0 Then
+            targetRow.Table.DataSet.Tables("rt_analyte_detail").Rows.Add(eddRow("dnapl_cas_rn"), DBNull.Value, DBNull.Value, DBNull.Value, "R")
+        End If
         Return eddRow("dnapl_cas_rn")
     End Function
     Public Function PopulateStaticProp(ByVal eddRow As System.Data.DataRow) As Boolean

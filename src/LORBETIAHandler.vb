@@ -246,7 +246,7 @@ Partial Public Class LORBETIAHandler
             Case "sys_sample_code"
                 ERR18(e)
                 ERR38(e)
-            Case "matrix_code"
+            Case "matrix_code", "sample_source"
                 ERR28(e)
             ' The depth checks are registered on both end_depth and start_depth. Whichever column
             ' is assigned last re-runs them with both values in place.

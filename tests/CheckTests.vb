@@ -17,6 +17,10 @@ Public Class CheckTests
         Assert.Equal(Code(27), s.Handler.Codes(field, "depth_unit"))
         Assert.Equal(Code(19), s.Handler.Codes(lab, "matrix_code"))
         Assert.Equal({EddErrors.ERR_04_PARENT_NOT_FOUND}, s.Handler.Codes(lab))
+        lab("sample_source") = "Field"
+        Assert.Empty(s.Handler.Codes(lab, "matrix_code"))
+        lab("sample_source") = "LAB"
+        Assert.Equal(Code(19), s.Handler.Codes(lab, "matrix_code"))
 
         field("sys_sample_code") = "MW1_202401021030"
         field("sample_name") = "L1"
@@ -167,6 +171,8 @@ Public Class CheckTests
         Assert.Equal({EddErrors.ERR_23_FK_NOT_FOUND}, s.Handler.Codes(missing))
         missing("lab_anl_method_name") = "8260"
         Assert.Empty(s.Handler.Codes(missing))
+        missing("sys_sample_code") = "O'NEIL"
+        Assert.Equal({EddErrors.ERR_23_FK_NOT_FOUND}, s.Handler.Codes(missing))
     End Sub
 
     <Fact>

@@ -74,12 +74,17 @@ Public Class MappingTests
         geo("liquid_limit") = "40"
         Assert.Equal("40", s.Handler.GetLiquidLimit(geo, t))
         Assert.Equal("10", CStr(t("sample_id")))
+        geo("liquid_limit") = DBNull.Value
+        geo("plastic_limit") = "20"
+        Assert.Equal("", s.Handler.GetLiquidLimit(geo, t))
 
         Dim level = s.Efd.Tables("WaterLevel_v1").NewRow()
         level("lnapl_cas_rn") = "LNAPL"
         level("dnapl_cas_rn") = "DNAPL"
-        Assert.Equal("LNAPL", s.Handler.Populate_lnapl_analyte_detail(level, t))
-        Assert.Equal("DNAPL", s.Handler.Populate_dnapl_analyte_detail(level, t))
+        For i = 1 To 2
+            Assert.Equal("LNAPL", s.Handler.Populate_lnapl_analyte_detail(level, t))
+            Assert.Equal("DNAPL", s.Handler.Populate_dnapl_analyte_detail(level, t))
+        Next
         Assert.Equal({"LNAPL||R", "DNAPL||R"}, detail.Rows.Cast(Of DataRow).Select(Function(r) $"{r(0)}|{r(1)}|{r(4)}"))
     End Sub
 
