@@ -23,9 +23,9 @@ Partial Public Class LORBETIAHandler
 
         Dim row As DataRow = e.Row
         If (Not row.IsNull("detect_flag") AndAlso Utilities.String.ToUpper(row("detect_flag")) = "Y" AndAlso row.IsNull("result_value") AndAlso Not row.IsNull("result_type_code") AndAlso (Utilities.String.ToUpper(row("result_type_code")) = "TRG" Or Utilities.String.ToUpper(row("result_type_code")) = "TIC")) Then
-            MyBase.AddError(e.Row, e.Row.Table.Columns("detect_flag"), CType(6, EddErrors))
+            MyBase.AddError(e.Row, e.Row.Table.Columns("detect_flag"), EddErrors.ERR06)
         Else
-            MyBase.RemoveError(e.Row, e.Row.Table.Columns("detect_flag"), CType(6, EddErrors))
+            MyBase.RemoveError(e.Row, e.Row.Table.Columns("detect_flag"), EddErrors.ERR06)
         End If
         row = Nothing
 
@@ -39,9 +39,9 @@ Partial Public Class LORBETIAHandler
         If (Not row.IsNull("result_type_code")) Then result_type_code = Utilities.String.ToUpper(row("result_type_code").ToString)
 
         If (row.IsNull("reporting_detection_limit") AndAlso Utilities.String.ToUpper(row("detect_flag")) = "N" AndAlso (result_type_code = "TRG" OrElse result_type_code = "TIC" OrElse result_type_code = "SC") AndAlso row.IsNull("method_detection_limit")) Then
-            MyBase.AddError(e.Row, e.Row.Table.Columns("reporting_detection_limit"), CType(5, EddErrors))
+            MyBase.AddError(e.Row, e.Row.Table.Columns("reporting_detection_limit"), EddErrors.ERR05)
         Else
-            MyBase.RemoveError(e.Row, e.Row.Table.Columns("reporting_detection_limit"), CType(5, EddErrors))
+            MyBase.RemoveError(e.Row, e.Row.Table.Columns("reporting_detection_limit"), EddErrors.ERR05)
         End If
 
         row = Nothing
@@ -53,37 +53,37 @@ Partial Public Class LORBETIAHandler
     Friend Sub ERR25(ByVal e As System.Data.DataColumnChangeEventArgs)
         If (e.Row("analysis_location").ToString.Equals("LB") OrElse e.Row("analysis_location").ToString.Equals("FL")) Then
             If (e.Row.IsNull("lab_name_code")) Then
-                MyBase.AddError(e.Row, e.Row.Table.Columns("lab_name_code"), CType(11, EddErrors))
+                MyBase.AddError(e.Row, e.Row.Table.Columns("lab_name_code"), EddErrors.ERR11)
             Else
-                MyBase.RemoveError(e.Row, e.Row.Table.Columns("lab_name_code"), CType(11, EddErrors))
+                MyBase.RemoveError(e.Row, e.Row.Table.Columns("lab_name_code"), EddErrors.ERR11)
             End If
             If (e.Row.IsNull("qc_level")) Then
-                MyBase.AddError(e.Row, e.Row.Table.Columns("qc_level"), CType(11, EddErrors))
+                MyBase.AddError(e.Row, e.Row.Table.Columns("qc_level"), EddErrors.ERR11)
             Else
-                MyBase.RemoveError(e.Row, e.Row.Table.Columns("qc_level"), CType(11, EddErrors))
+                MyBase.RemoveError(e.Row, e.Row.Table.Columns("qc_level"), EddErrors.ERR11)
             End If
             If (e.Row.IsNull("lab_sample_id")) Then
-                MyBase.AddError(e.Row, e.Row.Table.Columns("lab_sample_id"), CType(11, EddErrors))
+                MyBase.AddError(e.Row, e.Row.Table.Columns("lab_sample_id"), EddErrors.ERR11)
             Else
-                MyBase.RemoveError(e.Row, e.Row.Table.Columns("lab_sample_id"), CType(11, EddErrors))
+                MyBase.RemoveError(e.Row, e.Row.Table.Columns("lab_sample_id"), EddErrors.ERR11)
             End If
             If (e.Row.IsNull("lab_matrix_code")) Then
-                MyBase.AddError(e.Row, e.Row.Table.Columns("lab_matrix_code"), CType(11, EddErrors))
+                MyBase.AddError(e.Row, e.Row.Table.Columns("lab_matrix_code"), EddErrors.ERR11)
             Else
-                MyBase.RemoveError(e.Row, e.Row.Table.Columns("lab_matrix_code"), CType(11, EddErrors))
+                MyBase.RemoveError(e.Row, e.Row.Table.Columns("lab_matrix_code"), EddErrors.ERR11)
             End If
             If (e.Row.IsNull("dilution_factor")) Then
-                MyBase.AddError(e.Row, e.Row.Table.Columns("dilution_factor"), CType(11, EddErrors))
+                MyBase.AddError(e.Row, e.Row.Table.Columns("dilution_factor"), EddErrors.ERR11)
             Else
-                MyBase.RemoveError(e.Row, e.Row.Table.Columns("dilution_factor"), CType(11, EddErrors))
+                MyBase.RemoveError(e.Row, e.Row.Table.Columns("dilution_factor"), EddErrors.ERR11)
             End If
 
         Else
-            MyBase.RemoveError(e.Row, e.Row.Table.Columns("lab_name_code"), CType(11, EddErrors))
-            MyBase.RemoveError(e.Row, e.Row.Table.Columns("qc_level"), CType(11, EddErrors))
-            MyBase.RemoveError(e.Row, e.Row.Table.Columns("lab_sample_id"), CType(11, EddErrors))
-            MyBase.RemoveError(e.Row, e.Row.Table.Columns("lab_matrix_code"), CType(11, EddErrors))
-            MyBase.RemoveError(e.Row, e.Row.Table.Columns("dilution_factor"), CType(11, EddErrors))
+            MyBase.RemoveError(e.Row, e.Row.Table.Columns("lab_name_code"), EddErrors.ERR11)
+            MyBase.RemoveError(e.Row, e.Row.Table.Columns("qc_level"), EddErrors.ERR11)
+            MyBase.RemoveError(e.Row, e.Row.Table.Columns("lab_sample_id"), EddErrors.ERR11)
+            MyBase.RemoveError(e.Row, e.Row.Table.Columns("lab_matrix_code"), EddErrors.ERR11)
+            MyBase.RemoveError(e.Row, e.Row.Table.Columns("dilution_factor"), EddErrors.ERR11)
         End If
 
     End Sub
@@ -93,9 +93,9 @@ Partial Public Class LORBETIAHandler
         Dim row As DataRow = e.Row
 
         If ((row("datum_value") IsNot DBNull.Value OrElse row("datum_unit") IsNot DBNull.Value OrElse row("step_or_linear") IsNot DBNull.Value OrElse row("datum_collection_method_code") IsNot DBNull.Value OrElse row("datum_desc") IsNot DBNull.Value) AndAlso row("datum_start_date") Is DBNull.Value) Then
-            MyBase.AddError(e.Row, row.Table.Columns("datum_start_date"), CType(66, EddErrors))
+            MyBase.AddError(e.Row, row.Table.Columns("datum_start_date"), EddErrors.ERR66)
         Else
-            MyBase.RemoveError(e.Row, row.Table.Columns("datum_start_date"), CType(66, EddErrors))
+            MyBase.RemoveError(e.Row, row.Table.Columns("datum_start_date"), EddErrors.ERR66)
         End If
         row = Nothing
 
@@ -105,9 +105,9 @@ Partial Public Class LORBETIAHandler
 
         Dim row As DataRow = e.Row
         If (row("sample_source").ToString.Equals("LAB") AndAlso Not (row("matrix_code").ToString.EndsWith("Q"))) Then
-            MyBase.AddError(e.Row, row.Table.Columns("matrix_code"), CType(19, EddErrors))
+            MyBase.AddError(e.Row, row.Table.Columns("matrix_code"), EddErrors.ERR19)
         Else
-            MyBase.RemoveError(e.Row, row.Table.Columns("matrix_code"), CType(19, EddErrors))
+            MyBase.RemoveError(e.Row, row.Table.Columns("matrix_code"), EddErrors.ERR19)
         End If
         row = Nothing
 
@@ -124,9 +124,9 @@ Partial Public Class LORBETIAHandler
         End If
 
         If (isConditionallyRequired) Then
-            MyBase.AddError(e.Row, e.Row.Table.Columns("sample_type_code"), CType(20, EddErrors))
+            MyBase.AddError(e.Row, e.Row.Table.Columns("sample_type_code"), EddErrors.ERR20)
         Else
-            MyBase.RemoveError(e.Row, e.Row.Table.Columns("sample_type_code"), CType(20, EddErrors))
+            MyBase.RemoveError(e.Row, e.Row.Table.Columns("sample_type_code"), EddErrors.ERR20)
         End If
         row = Nothing
     End Sub
@@ -136,7 +136,7 @@ Partial Public Class LORBETIAHandler
         Dim row As DataRow = e.Row
 
         If (row("interpreted_qualifiers") Is DBNull.Value OrElse row("interpreted_qualifiers").ToString.Trim.Length < 1) Then
-            MyBase.RemoveError(e.Row, e.Row.Table.Columns("interpreted_qualifiers"), CType(21, EddErrors))
+            MyBase.RemoveError(e.Row, e.Row.Table.Columns("interpreted_qualifiers"), EddErrors.ERR21)
         Else
             Dim qualifiers As String = row("interpreted_qualifiers").ToString
             Dim values As List(Of String) = New List(Of String)
@@ -155,9 +155,9 @@ Partial Public Class LORBETIAHandler
             End If
 
             If bExists Then
-                MyBase.RemoveError(e.Row, e.Row.Table.Columns("interpreted_qualifiers"), CType(21, EddErrors))
+                MyBase.RemoveError(e.Row, e.Row.Table.Columns("interpreted_qualifiers"), EddErrors.ERR21)
             Else
-                MyBase.AddError(e.Row, e.Row.Table.Columns("interpreted_qualifiers"), CType(21, EddErrors))
+                MyBase.AddError(e.Row, e.Row.Table.Columns("interpreted_qualifiers"), EddErrors.ERR21)
             End If
 
             row = Nothing
@@ -174,9 +174,9 @@ Partial Public Class LORBETIAHandler
         Dim sInterpretedQualifiers As String = row("interpreted_qualifiers").ToString
 
         If (sLabQualifiers.Length > 0 AndAlso Not sLabQualifiers.Trim.Equals(sInterpretedQualifiers.Trim)) Then
-            MyBase.AddError(e.Row, e.Row.Table.Columns("interpreted_qualifiers"), CType(22, EddErrors))
+            MyBase.AddError(e.Row, e.Row.Table.Columns("interpreted_qualifiers"), EddErrors.ERR22)
         Else
-            MyBase.RemoveError(e.Row, e.Row.Table.Columns("interpreted_qualifiers"), CType(22, EddErrors))
+            MyBase.RemoveError(e.Row, e.Row.Table.Columns("interpreted_qualifiers"), EddErrors.ERR22)
         End If
 
         row = Nothing
@@ -189,7 +189,7 @@ Partial Public Class LORBETIAHandler
         Dim row As DataRow = e.Row
 
         If (row("validator_qualifiers") Is DBNull.Value OrElse row("validator_qualifiers").ToString.Trim.Length < 1) Then
-            MyBase.RemoveError(e.Row, e.Row.Table.Columns("validator_qualifiers"), CType(23, EddErrors))
+            MyBase.RemoveError(e.Row, e.Row.Table.Columns("validator_qualifiers"), EddErrors.ERR23)
         Else
             Dim qualifiers As String = row("validator_qualifiers").ToString
             Dim values As List(Of String) = New List(Of String)
@@ -208,9 +208,9 @@ Partial Public Class LORBETIAHandler
             End If
 
             If bExists Then
-                MyBase.RemoveError(e.Row, e.Row.Table.Columns("validator_qualifiers"), CType(23, EddErrors))
+                MyBase.RemoveError(e.Row, e.Row.Table.Columns("validator_qualifiers"), EddErrors.ERR23)
             Else
-                MyBase.AddError(e.Row, e.Row.Table.Columns("validator_qualifiers"), CType(23, EddErrors))
+                MyBase.AddError(e.Row, e.Row.Table.Columns("validator_qualifiers"), EddErrors.ERR23)
             End If
 
             row = Nothing
@@ -228,11 +228,11 @@ Partial Public Class LORBETIAHandler
         Dim reporting_detection_limit As String = row("reporting_detection_limit").ToString
 
         If (method_detection_limit.Trim.Length > 0 OrElse reporting_detection_limit.Trim.Length > 0) Then
-            MyBase.RemoveError(e.Row, e.Row.Table.Columns("method_detection_limit"), CType(24, EddErrors))
-            MyBase.RemoveError(e.Row, e.Row.Table.Columns("reporting_detection_limit"), CType(24, EddErrors))
+            MyBase.RemoveError(e.Row, e.Row.Table.Columns("method_detection_limit"), EddErrors.ERR24)
+            MyBase.RemoveError(e.Row, e.Row.Table.Columns("reporting_detection_limit"), EddErrors.ERR24)
         Else
-            MyBase.AddError(e.Row, e.Row.Table.Columns("method_detection_limit"), CType(24, EddErrors))
-            MyBase.AddError(e.Row, e.Row.Table.Columns("reporting_detection_limit"), CType(24, EddErrors))
+            MyBase.AddError(e.Row, e.Row.Table.Columns("method_detection_limit"), EddErrors.ERR24)
+            MyBase.AddError(e.Row, e.Row.Table.Columns("reporting_detection_limit"), EddErrors.ERR24)
         End If
 
         row = Nothing
@@ -260,7 +260,7 @@ Partial Public Class LORBETIAHandler
     Private Sub ERR35(ByVal e As System.Data.DataColumnChangeEventArgs)
         Dim row As DataRow = e.Row
 
-        MyBase.RemoveError(e.Row, e.Row.Table.Columns("sample_name"), CType(25, EddErrors))
+        MyBase.RemoveError(e.Row, e.Row.Table.Columns("sample_name"), EddErrors.ERR25)
 
         If (row("sample_source").ToString.ToLower.Equals("field")) Then
             Dim sys_sample_code As String = row("sys_sample_code").ToString
@@ -269,7 +269,7 @@ Partial Public Class LORBETIAHandler
             If (aRows IsNot Nothing AndAlso aRows.Count > 0) Then
                 Dim lab_sample_id As String = aRows(0)("lab_sample_id").ToString
                 If (row("sample_name").ToString.Equals(lab_sample_id)) Then
-                    MyBase.AddError(e.Row, e.Row.Table.Columns("sample_name"), CType(25, EddErrors))
+                    MyBase.AddError(e.Row, e.Row.Table.Columns("sample_name"), EddErrors.ERR25)
                 End If
             End If
 
@@ -286,12 +286,12 @@ Partial Public Class LORBETIAHandler
         Dim provider As IFormatProvider = Nothing
         Dim row As DataRow = e.Row
 
-        MyBase.RemoveError(e.Row, e.Row.Table.Columns("end_depth"), CType(26, EddErrors))
+        MyBase.RemoveError(e.Row, e.Row.Table.Columns("end_depth"), EddErrors.ERR26)
         If Not row("end_depth") Is System.DBNull.Value Then Double.TryParse(CStr(row("end_depth")), System.Globalization.NumberStyles.Any, provider, end_depth)
         If Not row("start_depth") Is System.DBNull.Value Then Double.TryParse(CStr(row("start_depth")), System.Globalization.NumberStyles.Any, provider, start_depth)
         If (Not row("start_depth") Is System.DBNull.Value AndAlso Not row("end_depth") Is System.DBNull.Value) Then
             If (end_depth < start_depth) Then
-                MyBase.AddError(e.Row, e.Row.Table.Columns("end_depth"), CType(26, EddErrors))
+                MyBase.AddError(e.Row, e.Row.Table.Columns("end_depth"), EddErrors.ERR26)
             End If
         End If
 
@@ -305,11 +305,11 @@ Partial Public Class LORBETIAHandler
 
         Dim row As DataRow = e.Row
         If (row("end_depth") IsNot DBNull.Value AndAlso row("depth_unit") Is DBNull.Value) Then
-            MyBase.AddError(e.Row, e.Row.Table.Columns("depth_unit"), CType(27, EddErrors))
+            MyBase.AddError(e.Row, e.Row.Table.Columns("depth_unit"), EddErrors.ERR27)
         ElseIf (row("start_depth") IsNot DBNull.Value AndAlso row("depth_unit") Is DBNull.Value) Then
-            MyBase.AddError(e.Row, e.Row.Table.Columns("depth_unit"), CType(27, EddErrors))
+            MyBase.AddError(e.Row, e.Row.Table.Columns("depth_unit"), EddErrors.ERR27)
         Else
-            MyBase.RemoveError(e.Row, e.Row.Table.Columns("depth_unit"), CType(27, EddErrors))
+            MyBase.RemoveError(e.Row, e.Row.Table.Columns("depth_unit"), EddErrors.ERR27)
         End If
 
         row = Nothing
@@ -335,9 +335,9 @@ Partial Public Class LORBETIAHandler
         Dim tempSysSampleCode As String = year + month + day + hour + minute
 
         If (sample_source.ToUpper.Equals("FIELD") AndAlso Not sys_sample_code.EndsWith(tempSysSampleCode)) Then
-            MyBase.AddError(e.Row, e.Row.Table.Columns("sys_sample_code"), CType(28, EddErrors))
+            MyBase.AddError(e.Row, e.Row.Table.Columns("sys_sample_code"), EddErrors.ERR28)
         Else
-            MyBase.RemoveError(e.Row, e.Row.Table.Columns("sys_sample_code"), CType(28, EddErrors))
+            MyBase.RemoveError(e.Row, e.Row.Table.Columns("sys_sample_code"), EddErrors.ERR28)
         End If
 
         row = Nothing
@@ -349,9 +349,9 @@ Partial Public Class LORBETIAHandler
 
         Dim row As DataRow = e.Row
         If (row("prep_date") Is DBNull.Value AndAlso Not row("prep_method").ToString.ToLower.Equals("none")) Then
-            MyBase.AddError(e.Row, e.Row.Table.Columns("prep_date"), CType(29, EddErrors))
+            MyBase.AddError(e.Row, e.Row.Table.Columns("prep_date"), EddErrors.ERR29)
         Else
-            MyBase.RemoveError(e.Row, e.Row.Table.Columns("prep_date"), CType(29, EddErrors))
+            MyBase.RemoveError(e.Row, e.Row.Table.Columns("prep_date"), EddErrors.ERR29)
         End If
 
         row = Nothing
@@ -363,9 +363,9 @@ Partial Public Class LORBETIAHandler
         Dim row As DataRow = e.Row
 
         If (row("detect_flag").ToString.ToUpper.Equals("N") AndAlso Not row("result_value") Is DBNull.Value) Then
-            MyBase.AddError(e.Row, e.Row.Table.Columns("result_value"), CType(30, EddErrors))
+            MyBase.AddError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR30)
         Else
-            MyBase.RemoveError(e.Row, e.Row.Table.Columns("result_value"), CType(30, EddErrors))
+            MyBase.RemoveError(e.Row, e.Row.Table.Columns("result_value"), EddErrors.ERR30)
         End If
 
         row = Nothing
@@ -380,9 +380,9 @@ Partial Public Class LORBETIAHandler
         Dim column_number As String = row("column_number").ToString
 
         If (column_number.ToUpper.Equals("NA") AndAlso (lab_anl_method_name.IndexOf("8151") >= 0 OrElse lab_anl_method_name.IndexOf("8082") >= 0 OrElse lab_anl_method_name.IndexOf("8081") >= 0)) Then
-            MyBase.AddError(e.Row, e.Row.Table.Columns("column_number"), CType(31, EddErrors))
+            MyBase.AddError(e.Row, e.Row.Table.Columns("column_number"), EddErrors.ERR31)
         Else
-            MyBase.RemoveError(e.Row, e.Row.Table.Columns("column_number"), CType(31, EddErrors))
+            MyBase.RemoveError(e.Row, e.Row.Table.Columns("column_number"), EddErrors.ERR31)
         End If
         row = Nothing
 
@@ -391,7 +391,7 @@ Partial Public Class LORBETIAHandler
 
     Friend Sub ERR_InvalidExternalUrl(ByVal e As DataColumnChangeEventArgs)
         If e.Row.IsNull("external_url") Then
-            MyBase.RemoveError(e.Row, e.Column, CType(18, EddErrors))
+            MyBase.RemoveError(e.Row, e.Column, EddErrors.ERR18)
         Else
             Dim sSourceUrl As String = e.Row("external_url").ToString
             If (sSourceUrl.ToLower().StartsWith("proxy.")) Then
@@ -418,9 +418,9 @@ Partial Public Class LORBETIAHandler
             End Try
 
             If (bIsValidUrl) Then
-                MyBase.RemoveError(e.Row, e.Column, CType(18, EddErrors))
+                MyBase.RemoveError(e.Row, e.Column, EddErrors.ERR18)
             Else
-                MyBase.AddError(e.Row, e.Column, CType(18, EddErrors))
+                MyBase.AddError(e.Row, e.Column, EddErrors.ERR18)
             End If
         End If
 
