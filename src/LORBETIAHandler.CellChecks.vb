@@ -431,46 +431,38 @@ Partial Public Class LORBETIAHandler
     Public Overrides Sub Grid_AfterCellUpdate(sender As Object, e As Object, edp As Object)
         Try
             Dim sTableName As String = CType(e.cell.row.listObject, DataRowView).DataView.Table.TableName
-            Dim bRefreshDone As Boolean
 
-            bRefreshDone = (sTableName = FieldResults.TableName)
-            If bRefreshDone Then
+            If sTableName = FieldResults.TableName Then
                 FieldResults_Refresh(sender, e, edp)
                 Return
             End If
 
-            bRefreshDone = (sTableName = FieldSample.TableName)
-            If bRefreshDone Then
+            If sTableName = FieldSample.TableName Then
                 FieldSample_Refresh(sender, e, edp)
                 Return
             End If
 
-            bRefreshDone = (sTableName = LabSample.TableName)
-            If bRefreshDone Then
+            If sTableName = LabSample.TableName Then
                 LabSample_Refresh(sender, e, edp)
                 Return
             End If
 
-            bRefreshDone = (sTableName = Location.TableName)
-            If bRefreshDone Then
+            If sTableName = Location.TableName Then
                 Location_Refresh(sender, e, edp)
                 Return
             End If
 
-            bRefreshDone = (sTableName = TestResultsQC.TableName)
-            If bRefreshDone Then
+            If sTableName = TestResultsQC.TableName Then
                 TestResultsQC_Refresh(sender, e, edp)
                 Return
             End If
 
-            bRefreshDone = (sTableName = WaterLevel.TableName)
-            If bRefreshDone Then
+            If sTableName = WaterLevel.TableName Then
                 WaterLevel_Refresh(sender, e, edp)
                 Return
             End If
 
-            bRefreshDone = (sTableName = Well.TableName)
-            If bRefreshDone Then
+            If sTableName = Well.TableName Then
                 Well_Refresh(sender, e, edp)
                 Return
             End If

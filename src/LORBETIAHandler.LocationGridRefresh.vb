@@ -11,12 +11,8 @@ Partial Public Class LORBETIAHandler
         ' grid uses. A column named in no group triggers no re-check.
         Dim col As Object = e.Cell.Column.Key.ToLower
 
-        ' This is true when col is datum_value, datum_unit, step_or_linear,
-        ' datum_collection_method_code or datum_desc. Any datum field edit re-checks only
-        ' datum_start_date.
-        Dim doFill As Boolean = (Not ((Not col = "datum_value") AndAlso (Not col = "datum_unit") AndAlso (Not col = "step_or_linear") AndAlso (Not col = "datum_collection_method_code"))) OrElse (col = "datum_desc")
-
-        If doFill Then
+        ' Any datum field edit re-checks only datum_start_date.
+        If col = "datum_value" OrElse col = "datum_unit" OrElse col = "step_or_linear" OrElse col = "datum_collection_method_code" OrElse col = "datum_desc" Then
 
             edp.AfterCellUpdate(sender, e.Cell.Row.Cells("datum_start_date"))
 
@@ -24,9 +20,7 @@ Partial Public Class LORBETIAHandler
 
             ' The groups are tested in order and only the first match runs, so each edit re-checks
             ' at most one group.
-            doFill = ((col = "elev_accuracy_value") OrElse (col = "elev_accuracy_unit"))
-
-            If doFill Then
+            If col = "elev_accuracy_value" OrElse col = "elev_accuracy_unit" Then
 
                 ' The coordinate type and identifier are re-checked before the edited pair.
                 edp.AfterCellUpdate(sender, e.Cell.Row.Cells("coord_type_code"))
@@ -36,9 +30,7 @@ Partial Public Class LORBETIAHandler
 
             Else
 
-                doFill = ((col = "horz_accuracy_value") OrElse (col = "horz_accuracy_unit"))
-
-                If doFill Then
+                If col = "horz_accuracy_value" OrElse col = "horz_accuracy_unit" Then
 
                     edp.AfterCellUpdate(sender, e.Cell.Row.Cells("coord_type_code"))
                     edp.AfterCellUpdate(sender, e.Cell.Row.Cells("coord_identifier"))
@@ -47,20 +39,16 @@ Partial Public Class LORBETIAHandler
 
                 Else
 
-                    ' This is true when col is one of the listed location attributes or rank. Only
-                    ' the coordinate type and identifier checks re-run.
-                    doFill = (Not ((Not col = "observation_date") AndAlso (Not col = "source_scale") AndAlso (Not col = "subcontractor_name_code") AndAlso (Not col = "horz_datum_code") AndAlso (Not col = "horz_collect_method_code") AndAlso (Not col = "elev_datum_code") AndAlso (Not col = "elev_collect_method_code") AndAlso (Not col = "elev_collect_method_code") AndAlso (Not col = "verification_code") AndAlso (Not col = "reference_point") AndAlso (Not col = "geometric_type_code"))) OrElse (col = "rank")
-
-                    If doFill Then
+                    ' For the other location attributes and rank, only the coordinate type and
+                    ' identifier checks re-run.
+                    If col = "observation_date" OrElse col = "source_scale" OrElse col = "subcontractor_name_code" OrElse col = "horz_datum_code" OrElse col = "horz_collect_method_code" OrElse col = "elev_datum_code" OrElse col = "elev_collect_method_code" OrElse col = "verification_code" OrElse col = "reference_point" OrElse col = "geometric_type_code" OrElse col = "rank" Then
 
                         edp.AfterCellUpdate(sender, e.Cell.Row.Cells("coord_type_code"))
                         edp.AfterCellUpdate(sender, e.Cell.Row.Cells("coord_identifier"))
 
                     Else
 
-                        doFill = ((col = "surf_elev") OrElse (col = "elev_unit"))
-
-                        If doFill Then
+                        If col = "surf_elev" OrElse col = "elev_unit" Then
 
                             edp.AfterCellUpdate(sender, e.Cell.Row.Cells("coord_type_code"))
                             edp.AfterCellUpdate(sender, e.Cell.Row.Cells("coord_identifier"))
@@ -69,9 +57,7 @@ Partial Public Class LORBETIAHandler
 
                         Else
 
-                            doFill = ((col = "total_depth") OrElse (col = "depth_unit"))
-
-                            If doFill Then
+                            If col = "total_depth" OrElse col = "depth_unit" Then
 
                                 ' Depth edits re-check only the depth pair, not the coordinate
                                 ' fields.
@@ -80,9 +66,7 @@ Partial Public Class LORBETIAHandler
 
                             Else
 
-                                doFill = ((col = "x_coord") OrElse (col = "y_coord"))
-
-                                If doFill Then
+                                If col = "x_coord" OrElse col = "y_coord" Then
 
                                     edp.AfterCellUpdate(sender, e.Cell.Row.Cells("coord_type_code"))
                                     edp.AfterCellUpdate(sender, e.Cell.Row.Cells("coord_identifier"))

@@ -23,7 +23,7 @@ Partial Public Class LORBETIAHandler
         ' True when s is datum_value, datum_unit, step_or_linear, datum_collection_method_code or
         ' datum_desc. Editing any of those five columns sends the row's datum_start_date cell to
         ' edp.AfterCellUpdate.
-        If Not (s <> "datum_value" AndAlso s <> "datum_unit" AndAlso s <> "step_or_linear" AndAlso s <> "datum_collection_method_code") OrElse s = "datum_desc" Then
+        If s = "datum_value" OrElse s = "datum_unit" OrElse s = "step_or_linear" OrElse s = "datum_collection_method_code" OrElse s = "datum_desc" Then
             edp.AfterCellUpdate(sender, e.Cell.Row.Cells.Item("datum_start_date"))
         End If
     End Sub
@@ -387,8 +387,7 @@ Partial Public Class LORBETIAHandler
             Return String.Empty
         End If
 
-        Dim val = CStr(eddRow("remark"))
-        Return val
+        Return CStr(eddRow("remark"))
     End Function
 
     Public Function GetResultValue(eddRow As DataRow, targetRow As DataRow) As String
@@ -480,8 +479,7 @@ Partial Public Class LORBETIAHandler
             Dim d As DateTime = CDate(eddRow("file_date"))
             ' Seconds and fractions are dropped, so 14:35:59.8 becomes 14:35:00. The result's Kind
             ' is Unspecified.
-            Dim dtLocal As DateTime = New DateTime(d.Year, d.Month, d.Day, d.Hour, d.Minute, 0)
-            Return dtLocal
+            Return New DateTime(d.Year, d.Month, d.Day, d.Hour, d.Minute, 0)
         End If
     End Function
 

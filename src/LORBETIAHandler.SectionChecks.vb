@@ -381,7 +381,7 @@ Partial Public Class LORBETIAHandler
                 AddError(e.Row, e.Column, EddErrors.ERR_07_VALIDATE_DATA_PROVIDER)
             Else
                 ' verify data_provider from rt_company where company_code = data_provider and type is not LAB
-                Dim statePlaneCompanies As DataRow() = CType(_formatDefinition.package, DataSet).Tables("rt_company").Select(String.Format("company_code='{0}' and company_type <> 'LAB'", companyCode.Replace("'", "''")))
+                Dim statePlaneCompanies As DataRow() = _formatDefinition.package.Tables("rt_company").Select(String.Format("company_code='{0}' and company_type <> 'LAB'", companyCode.Replace("'", "''")))
                 If statePlaneCompanies.Length > 0 Then
                     RemoveError(e.Row, e.Column, EddErrors.ERR_07_VALIDATE_DATA_PROVIDER)
                 Else
@@ -446,7 +446,7 @@ Partial Public Class LORBETIAHandler
         If Not disableERR18 AndAlso Not Connection Is Nothing AndAlso Not row.IsNull("sample_type_code") AndAlso Not row.IsNull("sys_sample_code") AndAlso Not row.IsNull("sample_date") AndAlso DateTime.TryParse(row("sample_date").ToString, sampleDate) Then
 
             ' need to check rt_sample_type and perform the validation only if sample_type_class is not 'LQ'
-            Dim sampleTypeRows As DataRow() = CType(_formatDefinition.package, DataSet).Tables("rt_sample_type").Select(String.Format("sample_type_code='{0}'", row("sample_type_code").ToString().Replace("'", "''")))
+            Dim sampleTypeRows As DataRow() = _formatDefinition.package.Tables("rt_sample_type").Select(String.Format("sample_type_code='{0}'", row("sample_type_code").ToString().Replace("'", "''")))
             ' Sample types absent from rt_sample_type, or of class LQ, are exempt and have all
             ' three errors cleared.
             If sampleTypeRows.Length = 0 OrElse sampleTypeRows(0)("sample_type_class").ToString().ToUpper() = "LQ" Then
@@ -621,9 +621,9 @@ Partial Public Class LORBETIAHandler
         Dim row As DataRow = e.Row
         If row.IsNull("parent_sample_code") AndAlso Not row.IsNull("sample_type_code") Then
             ' the value of rt_sample_type must be set in package.
-            If CType(_formatDefinition.package, DataSet).Tables.Contains("rt_sample_type") Then
+            If _formatDefinition.package.Tables.Contains("rt_sample_type") Then
                 ' Rows.Find needs a primary key on sample_type_code in rt_sample_type.
-                Dim existRow As DataRow = CType(_formatDefinition.package, DataSet).Tables("rt_sample_type").Rows.Find(row("sample_type_code"))
+                Dim existRow As DataRow = _formatDefinition.package.Tables("rt_sample_type").Rows.Find(row("sample_type_code"))
                 If Not existRow Is Nothing AndAlso existRow("needs_parent_sample").ToString.ToUpper = "Y" Then
                     fIsRequired = True
                 End If

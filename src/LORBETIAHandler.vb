@@ -40,9 +40,9 @@ Partial Public Class LORBETIAHandler
 #End Region
 
     Public Sub New()
-        _dbSamples.Columns.Add("sys_sample_code", "STRING".GetType())
+        _dbSamples.Columns.Add("sys_sample_code", GetType(String))
         _dbSamples.Columns.Add("sample_date", GetType(DateTime))
-        _dbSamples.Columns.Add("sys_loc_code", "STRING".GetType())
+        _dbSamples.Columns.Add("sys_loc_code", GetType(String))
         ' Keying on sys_sample_code makes the table reject a second row with the same sample code.
         ' Adding that row throws a constraint exception instead of storing a duplicate.
         _dbSamples.PrimaryKey = New DataColumn() {_dbSamples.Columns("sys_sample_code")}
@@ -191,9 +191,7 @@ Partial Public Class LORBETIAHandler
         AddHandler Files.ColumnChanged, AddressOf CheckFiles_v1
         AddHandler Location.ColumnChanged, AddressOf CheckLocation_v1
         AddHandler Well.ColumnChanged, AddressOf CheckWell_v1
-        ' FieldSample is held as an EddTable, so it is cast to DataTable to reach the
-        ' ColumnChanged event.
-        AddHandler CType(FieldSample, DataTable).ColumnChanged, AddressOf CheckFieldSample_v1
+        AddHandler FieldSample.ColumnChanged, AddressOf CheckFieldSample_v1
         AddHandler Efd.Tables("LocationParameter_v1").ColumnChanged, AddressOf CheckLocationParameter_v1
         AddHandler Efd.Tables("WaterTable_v1").ColumnChanged, AddressOf CheckWaterTable_v1
         AddHandler Efd.Tables("DownholePoint_v1").ColumnChanged, AddressOf CheckDownholePoint_v1
@@ -213,7 +211,7 @@ Partial Public Class LORBETIAHandler
         AddHandler LabSample.RowChanged, AddressOf LabSample_RowChanged
         ' This is the link from each QC result row to its parent lab sample. The date checks below
         ' use it to compare a result's dates with its sample's dates.
-        Smp_TrsQc = CType(TestResultsQC, EddTable).ParentRelations("FK_TestResultsQC_v1_LabSample_v1.required")
+        Smp_TrsQc = TestResultsQC.ParentRelations("FK_TestResultsQC_v1_LabSample_v1.required")
 
     End Sub
 
