@@ -8,16 +8,7 @@ Imports EarthSoft.EDP
 Partial Public Class LORBETIAHandler
     Inherits EddCustomHandler
 
-#Region " DataTable "
-
-#End Region
-
-#Region " FieldSample "
-
-#End Region
-
-
-#Region " Error Message "
+#Region " Error Checks "
 
     Friend Sub ERR22(ByVal e As System.Data.DataColumnChangeEventArgs)
 

@@ -6,9 +6,6 @@ Imports System.Text
 Partial Public Class LORBETIAHandler
     Inherits EarthSoft.EDP.EddCustomHandler
 
-#Region "INITIALIZATION"
-#End Region
-
     Public Function MatrixClass_FIELD(eddRow As DataRow, targetRow As DataRow) As String
 
         Dim tbl As DataTable = targetRow.Table.DataSet.Tables("rt_matrix_class")

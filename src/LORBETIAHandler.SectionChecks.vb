@@ -8,10 +8,6 @@ Partial Public Class LORBETIAHandler
 
 #Region " Variables "
 
-    ' for ERR_18
-
-    ' for disabling other functions called in ERR_18
-
     ''' <summary>
     ''' Placeholders are filled by position from a test batch row's ItemArray in CheckTestBatch_v1.
     ''' </summary>
@@ -381,8 +377,8 @@ Partial Public Class LORBETIAHandler
                 AddError(e.Row, e.Column, EddErrors.ERR_07_VALIDATE_DATA_PROVIDER)
             Else
                 ' verify data_provider from rt_company where company_code = data_provider and type is not LAB
-                Dim statePlaneCompanies As DataRow() = _formatDefinition.package.Tables("rt_company").Select(String.Format("company_code='{0}' and company_type <> 'LAB'", companyCode.Replace("'", "''")))
-                If statePlaneCompanies.Length > 0 Then
+                Dim packageCompanies As DataRow() = _formatDefinition.package.Tables("rt_company").Select(String.Format("company_code='{0}' and company_type <> 'LAB'", companyCode.Replace("'", "''")))
+                If packageCompanies.Length > 0 Then
                     RemoveError(e.Row, e.Column, EddErrors.ERR_07_VALIDATE_DATA_PROVIDER)
                 Else
                     ' query on DB

@@ -7,9 +7,6 @@ Imports EarthSoft.Common.Data
 
 Partial Public Class LORBETIAHandler
     Inherits EarthSoft.EDP.EddCustomHandler
-#Region " Constants "
-
-#End Region
 
 #Region " Variables "
 
